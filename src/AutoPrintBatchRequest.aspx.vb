@@ -540,41 +540,41 @@ Public Class Inventory_Report_AutoPrintBatchRequest
             Case 22
                 low = 105
             Case 23
-                low = 115
+                low = 110
             Case 24
-                low = 120
+                low = 115
             Case 25
-                low = 125
+                low = 120
             Case 26
-                low = 130
+                low = 125
             Case 27
-                low = 135
+                low = 130
             Case 28
-                low = 140
+                low = 135
             Case 29
-                low = 145
+                low = 140
             Case 30
-                low = 150
+                low = 145
             Case 31
-                low = 155
+                low = 150
             Case 32
-                low = 160
+                low = 155
             Case 33
-                low = 165
+                low = 160
             Case 34
-                low = 170
+                low = 165
             Case 35
-                low = 175
+                low = 170
             Case 36
-                low = 180
+                low = 175
             Case 37
-                low = 185
+                low = 180
             Case 38
-                low = 190
+                low = 185
             Case 39
-                low = 195
+                low = 190
             Case 40
-                low = 200
+                low = 195
 
         End Select
         retrunStartIndex = low
