@@ -89,13 +89,14 @@ Namespace POSInventoryPOROModule
             requestBatch = New DocumentBatch_Data
             prepareBatch = New DocumentBatch_Data
             Try
-                Dim dtRequest As DataTable = objDB.List("SELECT GROUP_CONCAT(CAST(DocumentID AS CHAR) ORDER BY DocumentID SEPARATOR ', ') AS IDs, MIN(DueDate) AS DueDate FROM Document" & waiting, objCnn, inventoryID, documentTypeID)
-                If IsDBNull(dtRequest.Rows(0)("IDs")) Then Return True
+                Dim waitingRequests As DataRow = objDB.List("SELECT GROUP_CONCAT(CAST(DocumentID AS CHAR) ORDER BY DocumentID SEPARATOR ', ') AS IDs, MIN(DueDate) AS DueDate FROM Document" & waiting, objCnn, inventoryID, documentTypeID).Rows(0)
+                If IsDBNull(waitingRequests("IDs")) Then Return True
+                Dim note As String = "Requests " & waitingRequests("IDs")
                 objDB.sqlExecute("START TRANSACTION", objCnn)
                 Try
-                    Dim requestID As Integer = InsertBatch(RequestBatchType, documentTypeID, 0, inventoryID, batchDate, dtRequest.Rows(0)("DueDate"), "Requests " & dtRequest.Rows(0)("IDs"))
+                    Dim requestID As Integer = InsertBatch(RequestBatchType, documentTypeID, 0, inventoryID, batchDate, waitingRequests("DueDate"), note)
                     objDB.sqlExecute("UPDATE Document SET RequestBatchID = @p2" & waiting, objCnn, inventoryID, documentTypeID, requestID)
-                    Dim prepareID As Integer = InsertBatch(PrepareBatchType, documentTypeID, requestID, inventoryID, batchDate, dtRequest.Rows(0)("DueDate"), "Requests " & dtRequest.Rows(0)("IDs"))
+                    Dim prepareID As Integer = InsertBatch(PrepareBatchType, documentTypeID, requestID, inventoryID, batchDate, waitingRequests("DueDate"), note)
                     objDB.sqlExecute("INSERT INTO BatchDetail (DocumentBatchID, ShopID, MaterialID, Amount) SELECT @p0, d.ShopID, dd.MaterialID, SUM(dd.Amount) " &
                                      "FROM Document d JOIN DocDetail dd ON dd.DocumentID = d.DocumentID WHERE d.RequestBatchID = @p1 GROUP BY d.ShopID, dd.MaterialID", objCnn, prepareID, requestID)
                     objDB.sqlExecute("UPDATE DocumentBatch r JOIN DocumentBatch p ON p.DocumentBatchID = @p1 SET r.BatchRefNumber = p.BatchNumber, p.BatchRefNumber = r.BatchNumber WHERE r.DocumentBatchID = @p0", objCnn, requestID, prepareID)

@@ -43,8 +43,13 @@ Public Class AutoPrintBatchRequestTests
         End Using
     End Sub
 
+    ''' <summary>The one print job in the printer's spool folder.</summary>
+    Private Shared Function JobFile(printer As String) As String
+        Return Directory.GetFiles(Path.Combine(Spool, printer)).Single()
+    End Function
+
     Private Shared Function JobRows(printer As String, table As String) As List(Of String())
-        Dim lines() As String = File.ReadAllLines(Directory.GetFiles(Path.Combine(Spool, printer)).Single())
+        Dim lines() As String = File.ReadAllLines(JobFile(printer))
         Return lines.SkipWhile(Function(l) l <> "[" & table & "]").Skip(2).TakeWhile(Function(l) Not l.StartsWith("[")) _
                     .Select(Function(l) l.Split(ControlChars.Tab)).ToList()
     End Function
@@ -116,7 +121,7 @@ Public Class AutoPrintBatchRequestTests
         GetPage("?InvenID=" & s.Inventory)
 
         Dim printer As String = "Matrix-" & s.Inventory
-        Assert.StartsWith("Report: CRBatchTransfer-TH.rpt" & vbLf & "Printer: " & printer, File.ReadAllText(Directory.GetFiles(Path.Combine(Spool, printer)).Single()).Replace(vbCr, ""))
+        Assert.StartsWith("Report: CRBatchTransfer-TH.rpt" & vbLf & "Printer: " & printer, File.ReadAllText(JobFile(printer)).Replace(vbCr, ""))
         Dim header() As String = JobRows(printer, "dtDocHeader").Single()
         Dim batch As DataRow = Sql("SELECT BatchNumber, BatchRefNumber FROM DocumentBatch WHERE DocumentShopID = @p0 AND DocumentTypeID = 501 AND BatchType = 1", s.Inventory).Rows(0)
         Dim staff As String = Sql("SELECT CONCAT(StaffFirstName, '  ', StaffLastName) FROM StaffData WHERE StaffID = 1").Rows(0)(0)
@@ -138,7 +143,7 @@ Public Class AutoPrintBatchRequestTests
         GetPage("?InvenID=" & s.Inventory)
 
         Dim printer As String = "Small-" & s.Inventory
-        Assert.StartsWith("Report: CRPrepareBatchSmall.rpt", File.ReadAllText(Directory.GetFiles(Path.Combine(Spool, printer)).Single()))
+        Assert.StartsWith("Report: CRPrepareBatchSmall.rpt", File.ReadAllText(JobFile(printer)))
         Assert.Equal({"1|M0|Material 0|5.00||Box|||", "2|M1|Material 1|3.00||Box|||"},
                      JobRows(printer, "dtDocDetail").Select(Function(r) String.Join("|", r)))
     End Sub
