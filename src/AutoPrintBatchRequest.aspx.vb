@@ -89,21 +89,27 @@ Public Class Inventory_Report_AutoPrintBatchRequest
             End If
 
         Catch ex As Exception
+            WriteErrorLogFile("PrintAuto", ex.Message, "AutoPrintBatch")
         End Try
     End Sub
     Public Sub AutoCreateRequestBatchAndPrepareBatch(requestBatchTypeId As Integer, printerName As String)
         ' On failure, strResultText holds the message written to the daily log. The same field is
-        ' reused by every call, including StaffInfo, so it only holds the latest message.
-        If objInv.Batch_AutoCreateRequestBatchAndPrepareBatch(requestBatchTypeId, InvId, Now, 2, docData.RequestBatchData, docData.PrepareMatrixBatchData.BatchData, strResultText) Then
+        ' reused by every call, including StaffInfo, so it only holds the latest message. An
+        ' exception is logged too, and Page_Load goes on with the next document type.
+        Try
+            If objInv.Batch_AutoCreateRequestBatchAndPrepareBatch(requestBatchTypeId, InvId, Now, 2, docData.RequestBatchData, docData.PrepareMatrixBatchData.BatchData, strResultText) Then
 
-            ' Nothing is printed unless both the shop ID and the batch ID are non-zero.
-            If docData.RequestBatchData.DocumentShopID <> 0 And docData.RequestBatchData.DocumentBatchID <> 0 Then
-                LoadDocumentBatchDetail(docData.RequestBatchData.DocumentShopID, docData.RequestBatchData.DocumentBatchID, printerName, requestBatchTypeId)
+                ' Nothing is printed unless both the shop ID and the batch ID are non-zero.
+                If docData.RequestBatchData.DocumentShopID <> 0 And docData.RequestBatchData.DocumentBatchID <> 0 Then
+                    LoadDocumentBatchDetail(docData.RequestBatchData.DocumentShopID, docData.RequestBatchData.DocumentBatchID, printerName, requestBatchTypeId)
+                End If
+
+            Else
+                WriteErrorLogFile("PrintAuto", strResultText, "AutoPrintBatch")
             End If
-
-        Else
-            WriteErrorLogFile("PrintAuto", strResultText, "AutoPrintBatch")
-        End If
+        Catch ex As Exception
+            WriteErrorLogFile("PrintAuto", ex.Message, "AutoPrintBatch")
+        End Try
 
     End Sub
     Public Sub LoadDocumentBatchDetail(ShopID As Integer, DocID As Integer, printerName As String, requestBatchTypeID As Integer)
@@ -117,14 +123,15 @@ Public Class Inventory_Report_AutoPrintBatchRequest
             Else
                 myDs = GenarateDataset()
             End If
-            Dim rpx = New ReportDocument()
-            rpx.Load(crPath)
-            rpx.SetDataSource(myDs)
-            ' The printer comes from the document type's settings, so each type prints to its own
-            ' printer.
-            rpx.PrintOptions.PrinterName = printerName 'เอาชื่อเครื่องปริ้น ในตาราง printername 
-            ' This prints one collated copy. A start and end page of 0 print every page.
-            rpx.PrintToPrinter(1, True, 0, 0) 'คำสั่งปริ้น เลขที่ สำเนา
+            Using rpx = New ReportDocument()
+                rpx.Load(crPath)
+                rpx.SetDataSource(myDs)
+                ' The printer comes from the document type's settings, so each type prints to its own
+                ' printer.
+                rpx.PrintOptions.PrinterName = printerName 'เอาชื่อเครื่องปริ้น ในตาราง printername 
+                ' This prints one collated copy. A start and end page of 0 print every page.
+                rpx.PrintToPrinter(1, True, 0, 0) 'คำสั่งปริ้น เลขที่ สำเนา
+            End Using
         Else
             WriteErrorLogFile("PrintAuto", strResultText, "AutoPrintBatch")
         End If
@@ -223,9 +230,9 @@ Public Class Inventory_Report_AutoPrintBatchRequest
         drDocHead("InvoiceRef") = ""
 
         ' A Date compared with Nothing is tested against its default value, so an unset batch date
-        ' takes this branch.
+        ' takes this branch and is left empty.
         If docData.RequestBatchData.BatchDate = Nothing Then
-            drDocHead("DocumentDate") = ""
+            drDocHead("DocumentDate") = DBNull.Value
         Else
             drDocHead("DocumentDate") = docData.RequestBatchData.BatchDate.ToString("dd MMMM yyyy")
         End If

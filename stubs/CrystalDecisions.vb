@@ -8,6 +8,7 @@ Namespace CrystalDecisions.CrystalReports.Engine
     End Class
 
     Public Class ReportDocument
+        Implements IDisposable
         Public ReadOnly PrintOptions As New PrintOptions
         Private reportFile As String
         Private dataSource As DataSet
@@ -37,6 +38,11 @@ Namespace CrystalDecisions.CrystalReports.Engine
             Next
             IO.Directory.CreateDirectory(folder)
             IO.File.WriteAllText(IO.Path.Combine(folder, Now.ToString("yyyyMMdd-HHmmss-fffffff") & ".txt"), job.ToString())
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            reportFile = Nothing
+            dataSource = Nothing
         End Sub
     End Class
 End Namespace

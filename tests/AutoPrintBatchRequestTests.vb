@@ -167,6 +167,26 @@ Public Class AutoPrintBatchRequestTests
     End Sub
 
     <Fact>
+    Public Sub FailedPrintOfOneType_IsLoggedAndTheNextTypeStillPrints()
+        Dim s As New Scenario
+        Sql("INSERT INTO DocumentType VALUES (503, @p0, 1, @p1)", s.Inventory, "After-" & s.Inventory)
+        NewRequest(s.Requesters(2), s.Inventory, 503, s.Materials(0), 1)
+        Dim report As String = Path.Combine(Root, "src", "Inventory", "Inventory", "Report", "CRPrepareBatchSmall.rpt")
+        Dim logFile As String = Path.Combine(Root, "src", "LogFiles", "AutoPrintBatch_" & Now.ToString("yyyyMMdd") & ".txt")
+        Dim before As String = If(File.Exists(logFile), File.ReadAllText(logFile), "")
+        File.Move(report, report & ".away")
+        Try
+            GetPage("?InvenID=" & s.Inventory)
+        Finally
+            File.Move(report & ".away", report)
+        End Try
+
+        Assert.Contains("Load report failed.", File.ReadAllText(logFile).Substring(before.Length))
+        Assert.False(Directory.Exists(Path.Combine(Spool, "Small-" & s.Inventory)))
+        Assert.StartsWith("Report: CRBatchTransfer-TH.rpt", File.ReadAllText(JobFile("After-" & s.Inventory)))
+    End Sub
+
+    <Fact>
     Public Sub Matrix_BlocksOfFiveInventoriesWithTheHeaderRepeatedBeforeThe20thMaterial()
         Dim inventory As Integer = NewRow("INSERT INTO ShopData (ShopName) VALUES ('Central')")
         Sql("INSERT INTO DocumentType VALUES (501, @p0, 1, @p1)", inventory, "Big-" & inventory)
