@@ -27,12 +27,12 @@ Public Class Inventory_Report_AutoPrintBatchRequest
     Private crPath As String
     Dim docHeader As String
     Private ListLangData As New List(Of Language_Data)
-    Private lh1 As String
-    Private lh2 As String
-    Private lh3 As String
-    Private lh4 As String
-    Private lh5 As String
-    Private lh6 As String
+    Private headerMaterialCode As String
+    Private headerMaterialName As String
+    Private headerUnitName As String
+    Private headerSumAmount As String
+    Private headerCurrentStock As String
+    Private headerRemainStock As String
 
     Private InvC As CultureInfo = CultureInfo.InvariantCulture
 
@@ -326,9 +326,9 @@ Public Class Inventory_Report_AutoPrintBatchRequest
                 ' stay grouped together.
                 drCell("BatchGroup") = j
                 drCell("No") = "#"
-                drCell("MaterialCode") = lh1.ToString()
-                drCell("MaterialName") = lh2.ToString()
-                drCell("UnitName") = lh3.ToString()
+                drCell("MaterialCode") = headerMaterialCode.ToString()
+                drCell("MaterialName") = headerMaterialName.ToString()
+                drCell("UnitName") = headerUnitName.ToString()
 
                 'set column data index to 5 column and change column back to continue
 
@@ -345,9 +345,9 @@ Public Class Inventory_Report_AutoPrintBatchRequest
                     End If
                 Next
 
-                drCell("SumAmount") = lh4.ToString() 'Sum Amount and Total Price
-                drCell("CurrentStock") = lh5.ToString()
-                drCell("RemainStock") = lh6.ToString()
+                drCell("SumAmount") = headerSumAmount.ToString() 'Sum Amount and Total Price
+                drCell("CurrentStock") = headerCurrentStock.ToString()
+                drCell("RemainStock") = headerRemainStock.ToString()
                 dtBatchDataTransfer.Rows.Add(drCell)
 
                 ' The detail loop reads its start index from lPriceAndAmountCycle and its end from
@@ -368,9 +368,9 @@ Public Class Inventory_Report_AutoPrintBatchRequest
                         drCell = dtBatchDataTransfer.NewRow()
                         drCell("BatchGroup") = j
                         drCell("No") = "#"
-                        drCell("MaterialCode") = lh1.ToString()
-                        drCell("MaterialName") = lh2.ToString()
-                        drCell("UnitName") = lh3.ToString()
+                        drCell("MaterialCode") = headerMaterialCode.ToString()
+                        drCell("MaterialName") = headerMaterialName.ToString()
+                        drCell("UnitName") = headerUnitName.ToString()
                         sColIndexStartInCycle = SetColIndexStart(j)
                         sColIndexEndInCycle = SetColIndexEnd(j)
 
@@ -385,9 +385,9 @@ Public Class Inventory_Report_AutoPrintBatchRequest
                             End If
                         Next
 
-                        drCell("SumAmount") = lh4.ToString()
-                        drCell("CurrentStock") = lh5.ToString()
-                        drCell("RemainStock") = lh6.ToString()
+                        drCell("SumAmount") = headerSumAmount.ToString()
+                        drCell("CurrentStock") = headerCurrentStock.ToString()
+                        drCell("RemainStock") = headerRemainStock.ToString()
 
                         dtBatchDataTransfer.Rows.Add(drCell)
 
@@ -696,15 +696,15 @@ Public Class Inventory_Report_AutoPrintBatchRequest
             myNode = myNode & doc01
             ListLangData = pRoMiSeLanguage.pRoMiSeLanguage.ListLangInfo(10006, 3, -1, langID, myNode)
 
-            ' GenarateDataset calls ToString on lh1 to lh6, so these must be set before it runs.
-            ' If the list has fewer than 11 entries, the exception is swallowed here and the
-            ' labels stay Nothing.
-            lh1 = ListLangData(5).Lang
-            lh2 = ListLangData(6).Lang
-            lh3 = ListLangData(7).Lang
-            lh4 = ListLangData(8).Lang
-            lh5 = ListLangData(9).Lang
-            lh6 = ListLangData(10).Lang
+            ' GenarateDataset calls ToString on these six column headers, so they must be set
+            ' before it runs. If the list has fewer than 11 entries, the exception is swallowed
+            ' here and the headers stay Nothing.
+            headerMaterialCode = ListLangData(5).Lang
+            headerMaterialName = ListLangData(6).Lang
+            headerUnitName = ListLangData(7).Lang
+            headerSumAmount = ListLangData(8).Lang
+            headerCurrentStock = ListLangData(9).Lang
+            headerRemainStock = ListLangData(10).Lang
 
         Catch ex As Exception
 
