@@ -58,7 +58,7 @@ Public Class Inventory_Report_AutoPrintBatchRequest
             Dim dataBorrowGroup As New List(Of DocumentTypeFromTransferGroup_Data)
             Dim dataReturnGroup As New List(Of DocumentTypeFromTransferGroup_Data)
 
-            objInv = New POSInventoryPOROModule.POSInventoryPOROModule(objDB, objCnn, 1, InvId, 2)
+            objInv = New POSInventoryPOROModule.POSInventoryPOROModule(objDB, objCnn, 1, InvId, langID)
             objInv.TransferGroup_ListAllTransferGroupDocument(dataTransferGroup, dataBorrowGroup, dataPrepareGroup, dataReturnGroup, shopIdOfBatch)
 
             ' Only the transfer group is printed, with one batch per pending document type, in
@@ -97,7 +97,7 @@ Public Class Inventory_Report_AutoPrintBatchRequest
         ' reused by every call, including StaffInfo, so it only holds the latest message. An
         ' exception is logged too, and Page_Load goes on with the next document type.
         Try
-            If objInv.Batch_AutoCreateRequestBatchAndPrepareBatch(requestBatchTypeId, InvId, Now, 2, docData.RequestBatchData, docData.PrepareMatrixBatchData.BatchData, strResultText) Then
+            If objInv.Batch_AutoCreateRequestBatchAndPrepareBatch(requestBatchTypeId, InvId, Now, langID, docData.RequestBatchData, docData.PrepareMatrixBatchData.BatchData, strResultText) Then
 
                 ' Nothing is printed unless both the shop ID and the batch ID are non-zero.
                 If docData.RequestBatchData.DocumentShopID <> 0 And docData.RequestBatchData.DocumentBatchID <> 0 Then
@@ -147,11 +147,6 @@ Public Class Inventory_Report_AutoPrintBatchRequest
         Dim sColIndexStartInCycle, sColIndexEndInCycle As Integer
 
         Dim lPriceAndAmountCycle As Integer = 0
-        Dim createAt As String = ""
-        sColIndexEndInCycle = 0
-        lPriceAndAmountCycle = 0
-        sColIndexStartInCycle = 0
-        sColIndexEndInCycle = 0
 
         Dim cycleRound As Integer
 
@@ -499,7 +494,6 @@ Public Class Inventory_Report_AutoPrintBatchRequest
     ''' gives 5. Any cycle past 40 falls through the Select and returns 0.
     ''' </summary>
     Public Function SetColIndexStart(ByVal cycleIndex As Integer) As Integer
-        Dim retrunStartIndex As Integer
         Dim low As Integer
         Select Case cycleIndex
             Case 1
@@ -584,9 +578,7 @@ Public Class Inventory_Report_AutoPrintBatchRequest
                 low = 195
 
         End Select
-        retrunStartIndex = low
-
-        Return retrunStartIndex
+        Return low
 
     End Function
     ''' <summary>
@@ -594,7 +586,6 @@ Public Class Inventory_Report_AutoPrintBatchRequest
     ''' For example, cycle 2 gives 9. Any cycle past 40 returns 0, so the column loops skip it.
     ''' </summary>
     Public Function SetColIndexEnd(ByVal cycleIndex As Integer) As Integer
-        Dim returnEndIndex As Integer
         Dim uper As Integer
         Select Case cycleIndex
             Case 1
@@ -679,22 +670,20 @@ Public Class Inventory_Report_AutoPrintBatchRequest
                 uper = 199
 
         End Select
-        returnEndIndex = uper
-        Return returnEndIndex
+        Return uper
 
     End Function
     Public Sub SetLanguage()
 
         Try
 
-            Dim myNode As String
-            Dim i As Integer = 0
-            Dim doc01 As String
-            doc01 = "Language02.xml"
-            myNode = Request.PhysicalApplicationPath
-            myNode = myNode & "\Resources\"
-            myNode = myNode & doc01
-            ListLangData = pRoMiSeLanguage.pRoMiSeLanguage.ListLangInfo(10006, 3, -1, langID, myNode)
+            Dim langFilePath As String
+            Dim langFileName As String
+            langFileName = "Language02.xml"
+            langFilePath = Request.PhysicalApplicationPath
+            langFilePath = langFilePath & "\Resources\"
+            langFilePath = langFilePath & langFileName
+            ListLangData = pRoMiSeLanguage.pRoMiSeLanguage.ListLangInfo(10006, 3, -1, langID, langFilePath)
 
             ' GenarateDataset calls ToString on these six column headers, so they must be set
             ' before it runs. If the list has fewer than 11 entries, the exception is swallowed
